@@ -384,17 +384,17 @@ Partial Public Class Namecheck
         If IsPerson = True Or isFullName = True Then
             Dim lTasks As New List(Of Task)
             If checkSanctions <> "-" Then
-                result = Task.Factory.StartNew(Of DataView)(Function() SanctionsNamesSearching(surname, givenName, IsPerson, isFullName, ProbabiliteSanction, bIsCyrillic))
+                result = Task.Factory.StartNew(Of DataView)(Function() GetSanctionsListHitResultsForPerson(surname, givenName, IsPerson, isFullName, ProbabiliteSanction, dteBegin, bIsCyrillic, checkSanctions))
                 lTasks.Add(result)
                 i += 1
             End If
             If checkPeps <> "-" Then
-                resultPeps = Task.Factory.StartNew(Of DataView)(Function() getPepsFromDB(surname, givenName, CountriesPep, ProbabilitePep, bIsCyrillic))
+                resultPeps = Task.Factory.StartNew(Of DataView)(Function() GetPepListHitResultsForPerson(surname, givenName, isFullName, ProbabilitePep, CountriesPep, dteBegin, bIsCyrillic))
                 lTasks.Add(resultPeps)
                 i += 1
             End If
             If checkInterpol <> "-" Then
-                resultInterpol = Task.Factory.StartNew(Of DataView)(Function() getInterpolFromDB(surname, givenName, ProbabiliteInterpol, CountriesInterpol))
+                resultInterpol = Task.Factory.StartNew(Of DataView)(Function() GetInterpolListHitResultsForPerson(surname, givenName, isFullName, ProbabiliteInterpol, CountriesInterpol, dteBegin, bIsCyrillic))
                 lTasks.Add(resultInterpol)
             End If
 
@@ -415,7 +415,7 @@ Partial Public Class Namecheck
             lMatches.Tables.Add(pepsList)
             lMatches.Tables.Add(interpolList)
         Else
-            Dim lResult As Task(Of DataView) = Task.Factory.StartNew(Of DataView)(Function() SanctionsNamesSearching(surname, givenName, IsPerson, isFullName, ProbabiliteSanction, bIsCyrillic))
+            Dim lResult As Task(Of DataView) = Task.Factory.StartNew(Of DataView)(Function() GetSanctionsListHitResultsForPerson(surname, givenName, IsPerson, isFullName, ProbabiliteSanction, dteBegin, bIsCyrillic, checkSanctions))
 
             Task.WaitAll(lResult)
 
