@@ -73,6 +73,7 @@ Partial Public Class Namecheck
                 dadp.SelectCommand.Parameters.AddWithValue("@DteLastUpdate", dteBegin)
                 dadp.Fill(dtSanctions)
                 dvinput = New DataView(dtSanctions)
+                dvinput.RowFilter = condSources & " (1=1)"
                 ' Clone copies the schema only. The output table receives just the rows that pass
                 ' the score.
                 dtinput = dvinput.Table.Clone

@@ -57,14 +57,14 @@ End Class
 
 ''' <summary>
 ''' Mono runs operations on its own threads, where HttpContext.Current is Nothing: a context for
-''' the request's address is set before Namecheck's constructor reads the Application state.
+''' the request is set before Namecheck's constructor reads the Application state. Its worker
+''' request lets HostingEnvironment.MapPath resolve paths in the site.
 ''' </summary>
 Public Class NamecheckInstanceProvider
     Implements IInstanceProvider
 
     Public Function GetInstance(ByVal instanceContext As InstanceContext, ByVal message As Message) As Object Implements IInstanceProvider.GetInstance
-        Dim adresse As Uri = message.Headers.To
-        HttpContext.Current = New HttpContext(New HttpRequest(String.Empty, adresse.GetLeftPart(UriPartial.Path), adresse.Query.TrimStart("?"c)), New HttpResponse(IO.TextWriter.Null))
+        HttpContext.Current = New HttpContext(New Hosting.SimpleWorkerRequest("Namecheck.svc", message.Headers.To.Query.TrimStart("?"c), IO.TextWriter.Null))
         Return New Namecheck
     End Function
 
