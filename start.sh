@@ -49,6 +49,8 @@ http {
 }
 CONF
 
+dotnet run --project "$root/stubs/OutsideServices" -- "$stubs_port" "$root/stubs/OutsideServices/data.json" &
+cd "$run"
 TZDIR="$run/zoneinfo" fastcgi-mono-server4 /applications=/:"$site" /socket=tcp:127.0.0.1:$((port + 1)) >"$run/mono.log" 2>&1 &
 nginx -c "$run/nginx.conf" -p "$run" &
 url="http://127.0.0.1:$port/Namecheck.svc"

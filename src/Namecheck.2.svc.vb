@@ -468,7 +468,7 @@ Partial Public Class Namecheck
         Dim person = getPictureInformation(PersonPicture, Code)
 
         Dim request As HttpWebRequest
-        request = CType(WebRequest.Create("https://westeurope.api.cognitive.microsoft.com/face/v1.0/verify"), HttpWebRequest)
+        request = CType(WebRequest.Create(ConfigurationManager.AppSettings.Item("FaceApiAddress") & "verify"), HttpWebRequest)
         request.Headers.Add("Ocp-Apim-Subscription-Key: YOUR_FACE_API_SUBSCRIPTION_KEY")
         request.ContentType = "application/json"
         request.Method = "POST"
@@ -506,7 +506,7 @@ Partial Public Class Namecheck
         Dim result As New PictureInformation
 
         Dim request As HttpWebRequest
-        request = CType(WebRequest.Create("https://westeurope.api.cognitive.microsoft.com/face/v1.0/detect?returnFaceId=true&returnFaceLandmarks=false&returnFaceAttributes=gender,age,emotion,noise"), HttpWebRequest)
+        request = CType(WebRequest.Create(ConfigurationManager.AppSettings.Item("FaceApiAddress") & "detect?returnFaceId=true&returnFaceLandmarks=false&returnFaceAttributes=gender,age,emotion,noise"), HttpWebRequest)
         request.Headers.Add("Ocp-Apim-Subscription-Key: YOUR_FACE_API_SUBSCRIPTION_KEY")
         request.ContentType = "application/octet-stream"
         request.Method = "POST"

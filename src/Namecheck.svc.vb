@@ -123,6 +123,8 @@ Partial Public Class Namecheck
     End Function
 
     <WebMethod()>
+    <ServiceModel.OperationContract>
+    <WebGet(UriTemplate:="GetTransliteratedName?nom={nom}&code={code}")>
     Public Function GetTransliteratedName(Nom As String, Code As String) As Translation
         mylog.Debug("GetTransliterated name called by {0}", Code)
         If CBool(ConfigurationManager.AppSettings("IsInternalWebservice")) = True Then
