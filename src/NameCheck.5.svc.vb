@@ -203,7 +203,7 @@ Partial Public Class Namecheck
                 End If
 
             Catch ex As Exception
-                mylog.Error("GetInterpolListHitResultsForPerson  has error for input Person {0}, {1} and output person {2}, {3} with error {4}", person.Nom.Nom, person.Prenom.Nom, person2.Nom.Nom, person2.Nom.Nom, ex.Message.ToString)
+                mylog.Error("GetInterpolListHitResultsForPerson  has error for input Person {0}, {1} and output person {2}, {3} with error {4}", person.Nom.Nom, person.Prenom.Nom, person2.Nom.Nom, person2.Prenom.Nom, ex.Message.ToString)
             End Try
 
         Next
@@ -403,9 +403,9 @@ Partial Public Class Namecheck
             Dim dsHits As DataSet
 
             If (probabilite > 98 And isPerson = True) Then
-                dsHits = GetNames(nom, prenom, isPerson, isFullName, probabilite, probabilite, probabilite, "*", "*", dteBegin, "*", "*", "*")
+                dsHits = GetNames(nom, prenom, isPerson, isFullName, probabilite, probabilite, probabilite, "*", "*", dteBegin, checkSanctions, checkPeps, checkInterpol)
             Else
-                dsHits = GetNames(nom, prenom, isPerson, isFullName, probabilite, probabilite, probabilite, "*", "*", dteBegin, "*", "*", "*")
+                dsHits = GetNames(nom, prenom, isPerson, isFullName, probabilite, probabilite, probabilite, "*", "*", dteBegin, checkSanctions, checkPeps, checkInterpol)
             End If
 
 

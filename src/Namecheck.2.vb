@@ -52,9 +52,9 @@ Partial Public Class Namecheck
             Dim resultats As New DataSet
 
             If probabilite > 98 And isPerson = True Then
-                resultats = GetNames(nom, prenom, isPerson, isFullName, probabilite, probabilite, probabilite, "*", "*", dteBegin, "*", "*", "*")
+                resultats = GetNames(nom, prenom, isPerson, isFullName, probabilite, probabilite, probabilite, "*", "*", dteBegin, checkSanctions, checkPeps, checkInterpol)
             Else
-                resultats = GetNames(nom, prenom, isPerson, isFullName, probabilite, probabilite, probabilite, "*", "*", dteBegin, "*", "*", "*")
+                resultats = GetNames(nom, prenom, isPerson, isFullName, probabilite, probabilite, probabilite, "*", "*", dteBegin, checkSanctions, checkPeps, checkInterpol)
             End If
 
             Dim wb As XLWorkbook
@@ -240,6 +240,8 @@ Partial Public Class Namecheck
 
             Dim memStream As New MemoryStream
             wb.SaveAs(memStream)
+            wb.Dispose()
+            File.Delete(HostingEnvironment.MapPath("App_Data/") & id & ".xlsx")
             memStream.Flush()
             memStream.Close()
 
@@ -399,6 +401,7 @@ Partial Public Class Namecheck
             request.Headers.Add("Ocp-Apim-Subscription-Key", subscriptionKey)
 
             Dim response As HttpResponseMessage = client.SendAsync(request).Result
+            response.EnsureSuccessStatusCode()
             Dim jsonResponse As String = response.Content.ReadAsStringAsync().Result
 
             Dim json As Object = JsonConvert.DeserializeObject(jsonResponse)

@@ -356,6 +356,8 @@ Partial Public Class Namecheck
         ''' account on the phonetic which is not possible with a cyrillic character name.
         '''
         Dim bIsCyrillic As Boolean
+        ' A forename left out of the query arrives as Nothing: the name is then searched alone.
+        If Prenom Is Nothing Then Prenom = String.Empty
         If isCyrillic(Nom) OrElse isCyrillic(Prenom) Then
             Nom = getRomanFromCyrillic(Nom, "PASSPORT1997")
             bIsCyrillic = True

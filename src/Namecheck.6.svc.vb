@@ -30,11 +30,13 @@ Partial Public Class Namecheck
             ' caught, logged, and False is returned.
             insertUse.Parameters.AddWithValue("@SiteName", HttpContext.Current.Request.ServerVariables("SERVER_NAME") + HttpContext.Current.Request.ApplicationPath)
             insertUse.Parameters.AddWithValue("@Nombre", nombre)
-            insertUse.ExecuteNonQueryAsync()
+            insertUse.ExecuteNonQuery()
             Return True
         Catch ex As Exception
             mylog.Error("Error occured during Code check {0}", ex.Message)
             Return False
+        Finally
+            newConnection.Close()
         End Try
     End Function
 
@@ -311,8 +313,7 @@ Partial Public Class Namecheck
             'and check the results
             Try
 
-                ' A failed request or parse drops the rest of that market silently. Items already
-                ' added from the same response stay in ret.
+                ' A failed request or parse is logged and the caller gets "Service unavailable".
                 Dim sResult As String = GSearchclient.DownloadString(result)
                 Dim jsonObject As Newtonsoft.Json.Linq.JObject = CType(JsonConvert.DeserializeObject(sResult), Newtonsoft.Json.Linq.JObject)
 
@@ -329,8 +330,8 @@ Partial Public Class Namecheck
 
                         Dim a As New Uri(itemNews("url").ToString)
                         myAddress = a.ToString
-                        ' Every item must carry a provider array. A missing one throws and ends
-                        ' the market's loop through the catch.
+                        ' Every item must carry a provider array. A missing one throws, and the
+                        ' catch reports the service as unavailable.
                         Dim publisher As String = itemNews("provider")(0)("name").ToString
                         myharvest = (itemNews("datePublished").ToString)
                         ' Duplicates are detected on the full URI string, across all markets, so
@@ -357,8 +358,8 @@ Partial Public Class Namecheck
                     Next
                 End If
             Catch ex As Exception
-
-
+                mylog.Error("Could not call Bing News Webservice {0}", ex.Message.ToString)
+                Throw New Exception("Service unavailable")
             End Try
         Next
         Return ret
@@ -473,8 +474,8 @@ Partial Public Class Namecheck
                     Next
                 End If
             Catch ex As Exception
-
-
+                mylog.Error("Could not call Bing Webservice {0}", ex.Message.ToString)
+                Throw New Exception("Service unavailable")
             End Try
         Next
         Return ret
@@ -634,7 +635,7 @@ Partial Public Class Namecheck
         ' Nothing, DBNull and a JSON null wrapped in a JValue all give the default. Any other
         ' value is returned as is.
         If input IsNot Nothing AndAlso input IsNot System.DBNull.Value Then
-            If input.GetType Is GetType(Newtonsoft.Json.Linq.JValue) AndAlso CType(input, Newtonsoft.Json.Linq.JValue).Value = Nothing Then
+            If input.GetType Is GetType(Newtonsoft.Json.Linq.JValue) AndAlso CType(input, Newtonsoft.Json.Linq.JValue).Value Is Nothing Then
                 Return defaulReturnValue
             End If
             Return input
@@ -655,7 +656,7 @@ Partial Public Class Namecheck
             ' FastensteinCorrectedScore(@Nom1,Nom)>0.8 OR
             ' FastensteinCorrectedScore(@Nom2,Nom)>0.8". That function must exist on the SQLite
             ' connection that runs the query.
-            except0 &= " OR FastensteinCorrectedScore(@Nom" & i & ",Nom)>" & limite
+            except0 &= " OR FastensteinCorrectedScore(@Nom" & i & ",Nom)>" & limite.ToString(Globalization.CultureInfo.InvariantCulture)
 
         Next
         ' noms must hold at least one entry, or the IN list is empty.

@@ -116,7 +116,7 @@ Partial Public Class Namecheck
 
                     End If
                 Catch ex As Exception
-                    mylog.Error("GetSanctionsListHitResultsForPerson  has error for input Person {0}, {1} and output person {2}, {3} with error {4}", personneRecherchee.Nom.Nom, personneRecherchee.Prenom.Nom, personneTrouvee.Nom.Nom, personneTrouvee.Nom.Nom, ex.Message.ToString)
+                    mylog.Error("GetSanctionsListHitResultsForPerson  has error for input Person {0}, {1} and output person {2}, {3} with error {4}", personneRecherchee.Nom.Nom, personneRecherchee.Prenom.Nom, personneTrouvee.Nom.Nom, personneTrouvee.Prenom.Nom, ex.Message.ToString)
                 End Try
 
             Next
@@ -418,7 +418,7 @@ Partial Public Class Namecheck
 
                 End If
             Catch ex As Exception
-                mylog.Error("GetPepListHitResultsForPerson  has error for input Person {0}, {1} and output person {2}, {3} with error {4}", personneRecherchee.Nom.Nom, personneRecherchee.Prenom.Nom, personneTrouvee.Nom.Nom, personneTrouvee.Nom.Nom, ex.StackTrace.ToString)
+                mylog.Error("GetPepListHitResultsForPerson  has error for input Person {0}, {1} and output person {2}, {3} with error {4}", personneRecherchee.Nom.Nom, personneRecherchee.Prenom.Nom, personneTrouvee.Nom.Nom, personneTrouvee.Prenom.Nom, ex.StackTrace.ToString)
             End Try
 
         Next
@@ -521,7 +521,7 @@ Partial Public Class Namecheck
 
                 End If
             Catch ex As Exception
-                mylog.Error("GetPartialPepListHitResultsForPerson  has error for input Person {0}, {1} and output person {2}, {3} with error {4}", personneRecherchee.Nom.Nom, personneRecherchee.Prenom.Nom, personneTrouvee.Nom.Nom, personneTrouvee.Nom.Nom, ex.StackTrace.ToString)
+                mylog.Error("GetPartialPepListHitResultsForPerson  has error for input Person {0}, {1} and output person {2}, {3} with error {4}", personneRecherchee.Nom.Nom, personneRecherchee.Prenom.Nom, personneTrouvee.Nom.Nom, personneTrouvee.Prenom.Nom, ex.StackTrace.ToString)
             End Try
 
         Next

@@ -94,6 +94,7 @@ Public Class OutsideServicesTests
         Dim news As XElement = site.Get("GetNews?nom=DUPONT&prenom=JEAN&langue=EN&codenews=test")
         Assert.Equal({"https://news.example.com/dupont-fraud", "https://local.example.org/dupont-bakery"}, news.Values("Address"))
         Assert.Equal({"Example News", "Local Paper"}, news.Values("Publisher"))
+        Assert.Equal("Service unavailable", site.Get("GetNews?nom=MARTIN&prenom=PAUL&langue=EN&codenews=test").FaultReason())
     End Sub
 
     <Fact>
@@ -101,6 +102,7 @@ Public Class OutsideServicesTests
         Dim articles As XElement = site.Get("GetNegativeArticles?nom=DUPONT&prenom=JEAN&langue=EN&codenews=test")
         Assert.Equal({"https://courts.example.com/dupont"}, articles.Values("Address"))
         Assert.Equal({"NEGATIVE"}, articles.Values("Tag"))
+        Assert.Equal("Service unavailable", site.Get("GetNegativeArticles?nom=MARTIN&prenom=PAUL&langue=EN&codenews=test").FaultReason())
     End Sub
 
     <Fact>

@@ -58,6 +58,7 @@ Public Class ReportTests
             Assert.Equal("Jean Dupont charged with fraud", classeur.Worksheet("News").Cell(2, 1).GetString())
             Assert.Equal("https://courts.example.com/dupont", classeur.Worksheet("NegativeArticles").Cell(2, 1).GetHyperlink().ExternalAddress.ToString())
         End Using
+        Assert.Empty(Directory.GetFiles(Path.Combine(site.Folder, "App_Data"), "*-*-*-*-*.xlsx"))
     End Sub
 
     <Fact>

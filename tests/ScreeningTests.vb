@@ -52,6 +52,7 @@ Public Class ScreeningTests
         Assert.Equal({"Sanction", "Peps"}, hits.Values("HitType"))
         Assert.Equal({"OFAC", "Peps"}, hits.Values("ListName"))
         Assert.Equal({"100", "100"}, hits.Values("Score"))
+        Assert.Equal({"ACME TRADING"}, site.Get("CheckName?nom=ACME%20TRADING&isPerson=false&dateFrom=2000-01-01&probabilite=80&code=test").Values("Name"))
     End Sub
 
     <Fact>
@@ -199,5 +200,19 @@ Public Class ProductionTests
     <Fact>
     Public Sub KeyIsRefusedInProduction()
         Assert.Equal("Invalid Code", site.Get($"CheckName?nom=DUPONT&prenom=JEAN&isPerson=true&dateFrom=2000-01-01&probabilite=80&code={Guid.NewGuid()}").FaultReason())
+    End Sub
+End Class
+
+Public Class CultureTests
+    Implements IClassFixture(Of FrenchSiteFixture)
+    Private ReadOnly site As SiteFixture
+
+    Public Sub New(site As FrenchSiteFixture)
+        Me.site = site
+    End Sub
+
+    <Fact>
+    Public Sub CommaDecimalCultureFindsTheSameHits()
+        Assert.Equal({"Sanction", "Peps"}, site.Get("CheckName?nom=DUPONT&prenom=JEAN&isPerson=true&dateFrom=2000-01-01&probabilite=80&code=test").Values("HitType"))
     End Sub
 End Class

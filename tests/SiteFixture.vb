@@ -13,7 +13,7 @@ Imports System.Net.Sockets
 Public Class SiteFixture
     Implements IDisposable
 
-    Private ReadOnly site As String = Path.Combine(Path.GetTempPath(), "namecheck-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "namecheck-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly demarrage As Process
     Private ReadOnly client As New HttpClient With {.Timeout = TimeSpan.FromMinutes(2)}
     Public ReadOnly BaseUrl As String
@@ -22,27 +22,28 @@ Public Class SiteFixture
         Me.New("false", "false")
     End Sub
 
-    Protected Sub New(isProduction As String, isInternalWebservice As String)
+    Protected Sub New(isProduction As String, isInternalWebservice As String, Optional culture As String = Nothing)
         Dim racine As String = AppContext.BaseDirectory
         While Not File.Exists(Path.Combine(racine, "start.sh"))
             racine = Path.GetDirectoryName(racine.TrimEnd(Path.DirectorySeparatorChar))
         End While
-        copier(Path.Combine(racine, "src"), site)
+        copier(Path.Combine(racine, "src"), Folder)
         Dim stubsPort As Integer = portLibre()
-        Dim config As String = Path.Combine(site, "Web.config")
+        Dim config As String = Path.Combine(Folder, "Web.config")
         File.WriteAllText(config, File.ReadAllText(config) _
             .Replace("""IsProduction"" value=""true""", """IsProduction"" value=""" & isProduction & """") _
             .Replace("""IsInternalWebservice"" value=""false""", """IsInternalWebservice"" value=""" & isInternalWebservice & """") _
             .Replace("127.0.0.1:8091", "127.0.0.1:" & stubsPort))
-        Dim sqlite As Process = Process.Start(New ProcessStartInfo("sqlite3", Path.Combine(site, "App_Data", "lists.db")) With {.RedirectStandardInput = True})
-        sqlite.StandardInput.Write(File.ReadAllText(Path.Combine(site, "App_Data", "schema.sql")) & File.ReadAllText(Path.Combine(racine, "tests", "lists.sql")))
+        Dim sqlite As Process = Process.Start(New ProcessStartInfo("sqlite3", Path.Combine(Folder, "App_Data", "lists.db")) With {.RedirectStandardInput = True})
+        sqlite.StandardInput.Write(File.ReadAllText(Path.Combine(Folder, "App_Data", "schema.sql")) & File.ReadAllText(Path.Combine(racine, "tests", "lists.sql")))
         sqlite.StandardInput.Close()
         sqlite.WaitForExit()
 
         Dim info As New ProcessStartInfo("bash", Path.Combine(racine, "start.sh")) With {.RedirectStandardOutput = True}
-        info.Environment("NAMECHECK_SITE") = site
+        info.Environment("NAMECHECK_SITE") = Folder
         info.Environment("NAMECHECK_PORT") = portLibre().ToString()
         info.Environment("STUBS_PORT") = stubsPort.ToString()
+        If culture IsNot Nothing Then info.Environment("LC_ALL") = culture
         demarrage = Process.Start(info)
         BaseUrl = demarrage.StandardOutput.ReadLine()
         If BaseUrl Is Nothing Then Throw New InvalidOperationException("start.sh did not start the site")
@@ -76,7 +77,7 @@ Public Class SiteFixture
     Public Sub Dispose() Implements IDisposable.Dispose
         demarrage.Kill(True)
         demarrage.WaitForExit()
-        Directory.Delete(site, True)
+        Directory.Delete(Folder, True)
     End Sub
 End Class
 
@@ -91,5 +92,12 @@ Public Class InternalSiteFixture
     Inherits SiteFixture
     Public Sub New()
         MyBase.New("false", "true")
+    End Sub
+End Class
+
+Public Class FrenchSiteFixture
+    Inherits SiteFixture
+    Public Sub New()
+        MyBase.New("false", "false", "fr_FR.UTF-8")
     End Sub
 End Class
