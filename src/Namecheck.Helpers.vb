@@ -489,8 +489,8 @@ Partial Public Class Namecheck
     ''' </summary>
     Public Function calculateCheckSum(input As String) As Integer
         Dim valeurs As New Dictionary(Of String, Integer)
-        ' '<' and '?' count as 0, like the digit 0. Digits keep their face value and A to Y run
-        ' from 10 to 34.
+        ' '<' and '?' count as 0, like the digit 0. Digits keep their face value and A to Z run
+        ' from 10 to 35.
         valeurs.Add("<", 0)
         valeurs.Add("?", 0)
         valeurs.Add("0", 0)
@@ -528,9 +528,7 @@ Partial Public Class Namecheck
         valeurs.Add("W", 32)
         valeurs.Add("X", 33)
         valeurs.Add("Y", 34)
-        ' Z takes its value from ScoreDistanceLow, which is 35 and continues the A=10 run.
-        ' Changing that constant changes every checksum that contains Z.
-        valeurs.Add("Z", ScoreDistanceLow)
+        valeurs.Add("Z", 35)
         input = input.ToUpper
         Dim hasError As Boolean
         Dim checksum As Integer

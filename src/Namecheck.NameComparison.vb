@@ -359,9 +359,9 @@ Partial Public Class Namecheck
         ' 8 per part of difference in either direction. Example: 2 parts against 4 scoring 80
         ' gives 80 - 16 = 64. The result can drop below zero.
         If scoreNoms > 99 Then
-            resultat = scoreNoms - partiesEnTrop * 8
+            resultat = scoreNoms - partiesEnTrop * ReductionFactor
         Else
-            resultat = scoreNoms - differenceParties * 8
+            resultat = scoreNoms - differenceParties * ReductionFactor
         End If
         soc2.HitValueTotal = resultat
         Return resultat
@@ -388,9 +388,9 @@ Partial Public Class Namecheck
         name2.HitValueNomsIntermediaires = scoreNoms
         ' Same rule as CompareSocietes, with 5 points per part instead of 8.
         If scoreNoms > 99 Then
-            resultat = scoreNoms - partiesEnTrop * 5
+            resultat = scoreNoms - partiesEnTrop * ReductionFactorNomCompose
         Else
-            resultat = scoreNoms - differenceParties * 5
+            resultat = scoreNoms - differenceParties * ReductionFactorNomCompose
         End If
         name2.HitValueTotal = resultat
         Return resultat
@@ -401,7 +401,7 @@ Partial Public Class Namecheck
         If nom1.Nom = nom2.Nom Then score = ScoreExact
         ' Exact equality gives 100 at any length. Phonetic and distance checks apply only when
         ' both names have at least 3 characters.
-        If nom1.Nom.Length >= 3 And nom2.Nom.Length >= 3 Then
+        If nom1.Nom.Length >= MINIMUMLENGTH And nom2.Nom.Length >= MINIMUMLENGTH Then
             ' A primary code of 2 characters or fewer does not count.
             If nom1.HashPrincipal = nom2.HashPrincipal And nom1.HashPrincipal.Length > 2 Then
                 ' Scores 90 when the alternate codes agree or both names lack one. Scores 80 when
@@ -415,7 +415,7 @@ Partial Public Class Namecheck
             If nom2.HasHashSecondaire And nom1.HashPrincipal = nom2.HashSecondaire Then score = Math.Max(score, ScorePhoneticMedium)
             If nom1.HasHashSecondaire And nom2.HashPrincipal = nom1.HashSecondaire Then score = Math.Max(score, ScorePhoneticMedium)
             ' Agreement of the alternate codes alone gives only 40.
-            If nom1.HasHashSecondaire And nom2.HasHashSecondaire And nom1.HashSecondaire = nom2.HashSecondaire Then score = Math.Max(score, 40)
+            If nom1.HasHashSecondaire And nom2.HasHashSecondaire And nom1.HashSecondaire = nom2.HashSecondaire Then score = Math.Max(score, ScorePhoneticLow)
             ' Levenshtein distance is never below the length difference, so pairs that differ in
             ' length by more than 3 are skipped without computing it.
             If Math.Abs(nom1.Nom.Length - nom2.Nom.Length) <= 3 Then

@@ -238,12 +238,12 @@ Partial Public Class Namecheck
         Dim yearPrefix As String
 
         ' The two-digit birth year is placed in a century here. If it is not below the last two
-        ' digits of the current year, the prefix comes from the year ScoreExact (100) years back;
+        ' digits of the current year, the prefix comes from the year 100 years back;
         ' otherwise it comes from the current year. If the current year ends in 24, then 85 goes
         ' to the previous century and 05 stays in the current one. A birth year equal to 24 also
         ' goes back a century.
         If Not CInt(Line2.Substring(0, 2)) < CInt(System.DateTime.Today.Year.ToString.Substring(2, 2)) Then
-            yearPrefix = System.DateTime.Today.Year - ScoreExact
+            yearPrefix = System.DateTime.Today.Year - 100
         Else
             yearPrefix = System.DateTime.Today.Year
         End If
@@ -360,7 +360,7 @@ Partial Public Class Namecheck
         Dim yearPrefix As String
 
         If Not CInt(Line2.Substring(13, 2)) < CInt(System.DateTime.Today.Year.ToString.Substring(2, 2)) Then
-            yearPrefix = System.DateTime.Today.Year - ScoreExact
+            yearPrefix = System.DateTime.Today.Year - 100
         Else
             yearPrefix = System.DateTime.Today.Year
         End If
@@ -720,10 +720,10 @@ Partial Public Class Namecheck
         Dim result As String
 
         Try
-            ' 3072 is the TLS 1.2 value of SecurityProtocolType. ServicePointManager settings are
-            ' process-wide, and this assignment replaces the protocol set rather than adding to
-            ' it, so it affects every later outgoing request of the service.
-            System.Net.ServicePointManager.SecurityProtocol = 3072
+            ' ServicePointManager settings are process-wide, and this assignment replaces the
+            ' protocol set rather than adding to it, so it affects every later outgoing request of
+            ' the service.
+            System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             System.Net.ServicePointManager.Expect100Continue = True
             ' The name and country are URL-encoded, and the country is lower-cased to form the
             ' jurisdiction code: "FR" becomes "fr".

@@ -157,7 +157,7 @@ Partial Public Class Namecheck
         Dim listOfMarkets As List(Of String) = getBingMarkets(Langue)
         If (CBool(ConfigurationManager.AppSettings("IsProduction")) = True AndAlso checkCode(CodeNews) = True) OrElse CBool(ConfigurationManager.AppSettings("IsProduction")) = False Then
             listOfNegativeArticles = collectArticles(Nom, Prenom, True, listOfMarkets, "")
-            logUsage(CodeNews, "GetNegativeArticles", calculateCostByDate(New Date(2000, 1, 1), CDate(dteExtraction), CoutNews, CoutNews))
+            logUsage(CodeNews, "GetNegativeArticles", calculateCostByDate(New Date(2000, 1, 1), CDate(dteExtraction), CoutNegativeArticles, CoutNegativeArticles))
         Else
             Throw New ApplicationException("Invalid News Code")
         End If
