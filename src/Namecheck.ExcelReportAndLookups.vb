@@ -346,7 +346,7 @@ Partial Public Class Namecheck
 
     Private Function getPersonFromInterpolList(ByVal numero As Long) As Hit
 
-        Dim Peps As New DataTable
+        Dim Interpol As New DataTable
         Dim hit As New Hit
 
         'Getting Interpol list
@@ -357,10 +357,10 @@ Partial Public Class Namecheck
 
         Dim da1 As New SQLite.SQLiteDataAdapter
         da1.SelectCommand = cmd1
-        da1.Fill(Peps)
+        da1.Fill(Interpol)
 
-        If Peps.Rows.Count = 1 Then
-            Dim unRow As DataRow = Peps.Rows(0)
+        If Interpol.Rows.Count = 1 Then
+            Dim unRow As DataRow = Interpol.Rows(0)
 
             hit.ListNumber = unRow("NoInterpol")
             hit.Name = unRow("Nom").ToString

@@ -234,8 +234,8 @@ Partial Public Class Namecheck
         ' Only letters that have no look-alike in the Latin alphabet are listed. A name spelled
         ' only with letters such as А, В, Е, К, М, Н, О, Р, С, Т or Х, for example "МАРК", returns
         ' False. Nothing input throws.
-        Dim cyrillicChats() As Char = {"Б", "Г", "Д", "Ж", "З", "И", "Й", "Л", "П", "У", "Ф", "Ц", "Ч", "Ш", "Щ", "Ы", "Ъ", "Ь", "Э", "Ю", "Я"}
-        If input.ToUpper.IndexOfAny(cyrillicChats) <> -1 Then
+        Dim cyrillicChars() As Char = {"Б", "Г", "Д", "Ж", "З", "И", "Й", "Л", "П", "У", "Ф", "Ц", "Ч", "Ш", "Щ", "Ы", "Ъ", "Ь", "Э", "Ю", "Я"}
+        If input.ToUpper.IndexOfAny(cyrillicChars) <> -1 Then
             Return True
         Else
             Return False
@@ -258,9 +258,9 @@ Partial Public Class Namecheck
         ' backwards in the configuration.
         Dim BingId As String = StrReverse(System.Configuration.ConfigurationManager.AppSettings("BingId"))
 
-        Dim GSearchclient As New System.Net.WebClient
-        GSearchclient.Encoding = System.Text.Encoding.UTF8
-        GSearchclient.Headers.Add("Ocp-Apim-Subscription-Key", BingId)
+        Dim searchClient As New System.Net.WebClient
+        searchClient.Encoding = System.Text.Encoding.UTF8
+        searchClient.Headers.Add("Ocp-Apim-Subscription-Key", BingId)
 
         'REM Choose between positive or negative news
         Dim TagForNews As String
@@ -285,8 +285,8 @@ Partial Public Class Namecheck
             ' Only the first page of up to 50 results is fetched per market.
             Dim s_count As String = "50"
             Dim s_offset As String = "0"
-            Dim sss As String
-            Dim result As String
+            Dim s_parameters As String
+            Dim s_address As String
 
             'REM Choose positive or negative news: either user input only the name or he goes for negative only
             If prenom <> String.Empty Then
@@ -305,16 +305,16 @@ Partial Public Class Namecheck
 
             s_query = System.Web.HttpUtility.UrlEncode(s_query) 'UrlEncode is used to replace characters that are not valid in a URL with the percent-encoding (%) character.
             Dim s_mkt As String = System.Web.HttpUtility.UrlEncode(market)
-            sss = ("q=" & s_query & "&mkt=" & s_mkt & "&count=" & s_count + "&offset=" & s_offset)
+            s_parameters = ("q=" & s_query & "&mkt=" & s_mkt & "&count=" & s_count + "&offset=" & s_offset)
             ' The configured address is concatenated directly, so it must already end with "?" or
             ' "&".
-            result = s_bing_news_address & sss.ToString
+            s_address = s_bing_news_address & s_parameters.ToString
             'REM Launch the NEWS query
             'and check the results
             Try
 
                 ' A failed request or parse is logged and the caller gets "Service unavailable".
-                Dim sResult As String = GSearchclient.DownloadString(result)
+                Dim sResult As String = searchClient.DownloadString(s_address)
                 Dim jsonObject As Newtonsoft.Json.Linq.JObject = CType(JsonConvert.DeserializeObject(sResult), Newtonsoft.Json.Linq.JObject)
 
                 If jsonObject("value") IsNot Nothing Then
@@ -323,17 +323,17 @@ Partial Public Class Namecheck
                         Dim myAddress As String
                         Dim myTitle As String
                         Dim myExtract As String
-                        Dim myharvest As Date
+                        Dim myPublishDate As Date
 
                         myTitle = (itemNews("name").ToString)
                         myExtract = (itemNews("description").ToString)
 
-                        Dim a As New Uri(itemNews("url").ToString)
-                        myAddress = a.ToString
+                        Dim itemUri As New Uri(itemNews("url").ToString)
+                        myAddress = itemUri.ToString
                         ' Every item must carry a provider array. A missing one throws, and the
                         ' catch reports the service as unavailable.
                         Dim publisher As String = itemNews("provider")(0)("name").ToString
-                        myharvest = (itemNews("datePublished").ToString)
+                        myPublishDate = (itemNews("datePublished").ToString)
                         ' Duplicates are detected on the full URI string, across all markets, so
                         ' the first occurrence wins.
                         Dim dejaPresente As Boolean = False
@@ -349,7 +349,7 @@ Partial Public Class Namecheck
                             Dim e As New News
                             e.Title = myTitle
                             e.Extract = myExtract
-                            e.PublishDate = myharvest
+                            e.PublishDate = myPublishDate
                             e.Address = myAddress
                             e.Publisher = publisher
                             e.Tag = TagForNews
@@ -389,9 +389,9 @@ Partial Public Class Namecheck
 
         Dim BingId As String = StrReverse(System.Configuration.ConfigurationManager.AppSettings("BingId"))
 
-        Dim GSearchclient As New System.Net.WebClient
-        GSearchclient.Encoding = System.Text.Encoding.UTF8
-        GSearchclient.Headers.Add("Ocp-Apim-Subscription-Key", BingId)
+        Dim searchClient As New System.Net.WebClient
+        searchClient.Encoding = System.Text.Encoding.UTF8
+        searchClient.Headers.Add("Ocp-Apim-Subscription-Key", BingId)
 
         'REM Choose between positive or negative news
         For Each market As String In marches
@@ -409,8 +409,8 @@ Partial Public Class Namecheck
             Dim s_query As String
             Dim s_count As String = "50"
             Dim s_offset As String = "0"
-            Dim sss As String
-            Dim result As String
+            Dim s_parameters As String
+            Dim s_address As String
 
             'REM Choose positive or negative news: either user input only the name or he goes for negative only
             If prenom <> String.Empty Then
@@ -432,13 +432,13 @@ Partial Public Class Namecheck
 
             s_query = System.Web.HttpUtility.UrlEncode(s_query) 'UrlEncode is used to replace characters that are not valid in a URL with the percent-encoding (%) character.
             Dim s_mkt As String = System.Web.HttpUtility.UrlEncode(market)
-            sss = ("q=" & s_query & "&mkt=" & s_mkt & "&count=" & s_count + "&offset=" & s_offset)
-            result = s_bing_web_address & sss.ToString
+            s_parameters = ("q=" & s_query & "&mkt=" & s_mkt & "&count=" & s_count + "&offset=" & s_offset)
+            s_address = s_bing_web_address & s_parameters.ToString
             'REM NOW LAUNCH THE WEB QUERY
             'and check the results
             Try
 
-                Dim sResult As String = GSearchclient.DownloadString(result)
+                Dim sResult As String = searchClient.DownloadString(s_address)
                 Dim jsonObject As Newtonsoft.Json.Linq.JObject = CType(JsonConvert.DeserializeObject(sResult), Newtonsoft.Json.Linq.JObject)
                 ' Web results sit under webPages.value. A response without them adds nothing for
                 ' that market.
@@ -452,8 +452,8 @@ Partial Public Class Namecheck
                         myTitle = (itemweb("name").ToString)
                         myExtract = (itemweb("snippet").ToString)
 
-                        Dim a As New Uri(itemweb("url").ToString)
-                        myAddress = a.ToString
+                        Dim itemUri As New Uri(itemweb("url").ToString)
+                        myAddress = itemUri.ToString
                         Dim dejaPresente As Boolean = False
                         For Each n As Article In ret
                             If n.Address = myAddress Then dejaPresente = True
@@ -629,36 +629,36 @@ Partial Public Class Namecheck
         Return ret
     End Function
 
-    Public Function estNull(input As Object, defaulReturnValue As Object) As Object
+    Public Function estNull(input As Object, defaultReturnValue As Object) As Object
         ' Nothing, DBNull and a JSON null wrapped in a JValue all give the default. Any other
         ' value is returned as is.
         If input IsNot Nothing AndAlso input IsNot System.DBNull.Value Then
             If input.GetType Is GetType(Newtonsoft.Json.Linq.JValue) AndAlso CType(input, Newtonsoft.Json.Linq.JValue).Value Is Nothing Then
-                Return defaulReturnValue
+                Return defaultReturnValue
             End If
             Return input
         End If
-        Return defaulReturnValue
+        Return defaultReturnValue
     End Function
 
 
     Private Function createSqlCondition(ByVal noms As List(Of Num), ByVal limite As Double) As String
         Dim i As Integer
-        Dim in0, except0 As String
+        Dim hashParameters, scoreConditions As String
         Dim op As String
         For Each n As Num In noms
             i += 1
             If i > 1 Then op = "," Else op = ""
-            in0 &= op & "@Hash" & i
+            hashParameters &= op & "@Hash" & i
             ' For two names and a limit of 0.8 this builds " NomHash1 in (@Hash1,@Hash2) OR
             ' FastensteinCorrectedScore(@Nom1,Nom)>0.8 OR
             ' FastensteinCorrectedScore(@Nom2,Nom)>0.8". That function must exist on the SQLite
             ' connection that runs the query.
-            except0 &= " OR FastensteinCorrectedScore(@Nom" & i & ",Nom)>" & limite.ToString(Globalization.CultureInfo.InvariantCulture)
+            scoreConditions &= " OR FastensteinCorrectedScore(@Nom" & i & ",Nom)>" & limite.ToString(Globalization.CultureInfo.InvariantCulture)
 
         Next
         ' noms must hold at least one entry, or the IN list is empty.
-        Return " NomHash1 in (" & in0 & ")" & except0
+        Return " NomHash1 in (" & hashParameters & ")" & scoreConditions
     End Function
 
     Private Sub createCmdParameters(ByVal noms As List(Of Num), ByRef cmdinput As SQLite.SQLiteCommand)

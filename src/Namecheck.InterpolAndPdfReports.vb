@@ -128,8 +128,8 @@ Partial Public Class Namecheck
                     ' The list always ends with 'ZZ', so the trailing comma after the last country
                     ' stays valid. For example, "ch; fr" gives CountryCode IN ( 'CH', 'FR',
                     ' 'ZZ').
-                    Dim contryPart1 As String = " CountryCode IN ( "
-                    Dim contryPart2 As String = " 'ZZ') "
+                    Dim countryPart1 As String = " CountryCode IN ( "
+                    Dim countryPart2 As String = " 'ZZ') "
 
                     For Each pays As String In lpays
                         ' Single quotes are doubled because each code is embedded as a string
@@ -137,7 +137,7 @@ Partial Public Class Namecheck
                         scountriesFilter += "'" + pays.Trim.ToUpper.Replace("'", "''") + "', "
                     Next
 
-                    Dim countryFilter As String = contryPart1 + scountriesFilter + contryPart2
+                    Dim countryFilter As String = countryPart1 + scountriesFilter + countryPart2
 
                     dvScores.RowFilter = countryFilter
                 End If
@@ -369,14 +369,14 @@ Partial Public Class Namecheck
             Dim utcTime As DateTime = System.TimeZoneInfo.ConvertTimeToUtc(DateTime.Now, System.TimeZoneInfo.Local)
 
             ' Converting Time from UTC to Central European Time
-            Dim cstZone As System.TimeZoneInfo = System.TimeZoneInfo.FindSystemTimeZoneById("Central Europe Standard Time")
-            Dim cstTime As DateTime = TimeZoneInfo.ConvertTimeFromUtc(utcTime, cstZone)
-            rp.ReportParameters("CentralEuropeanTime").Value = cstTime
+            Dim cetZone As System.TimeZoneInfo = System.TimeZoneInfo.FindSystemTimeZoneById("Central Europe Standard Time")
+            Dim cetTime As DateTime = TimeZoneInfo.ConvertTimeFromUtc(utcTime, cetZone)
+            rp.ReportParameters("CentralEuropeanTime").Value = cetTime
 
             ' Converting Time from UTC to Eastern European Time
-            Dim khvZone As System.TimeZoneInfo = System.TimeZoneInfo.FindSystemTimeZoneById("E. Europe Standard Time")
-            Dim khvTime As DateTime = TimeZoneInfo.ConvertTimeFromUtc(utcTime, khvZone)
-            rp.ReportParameters("EasternEuropeanTime").Value = khvTime
+            Dim eetZone As System.TimeZoneInfo = System.TimeZoneInfo.FindSystemTimeZoneById("E. Europe Standard Time")
+            Dim eetTime As DateTime = TimeZoneInfo.ConvertTimeFromUtc(utcTime, eetZone)
+            rp.ReportParameters("EasternEuropeanTime").Value = eetTime
 
 
             ' Converting Time from UTC to Singapore Time
@@ -520,14 +520,14 @@ Partial Public Class Namecheck
         Dim utcTime As DateTime = System.TimeZoneInfo.ConvertTimeToUtc(DateTime.Now, System.TimeZoneInfo.Local)
 
         ' Converting Time from UTC to Central European Time
-        Dim cstZone As System.TimeZoneInfo = System.TimeZoneInfo.FindSystemTimeZoneById("Central Europe Standard Time")
-        Dim cstTime As DateTime = TimeZoneInfo.ConvertTimeFromUtc(utcTime, cstZone)
-        rp.ReportParameters("CentralEuropeanTime").Value = cstTime
+        Dim cetZone As System.TimeZoneInfo = System.TimeZoneInfo.FindSystemTimeZoneById("Central Europe Standard Time")
+        Dim cetTime As DateTime = TimeZoneInfo.ConvertTimeFromUtc(utcTime, cetZone)
+        rp.ReportParameters("CentralEuropeanTime").Value = cetTime
 
         ' Converting Time from UTC to Eastern European Time
-        Dim khvZone As System.TimeZoneInfo = System.TimeZoneInfo.FindSystemTimeZoneById("E. Europe Standard Time")
-        Dim khvTime As DateTime = TimeZoneInfo.ConvertTimeFromUtc(utcTime, khvZone)
-        rp.ReportParameters("EasternEuropeanTime").Value = khvTime
+        Dim eetZone As System.TimeZoneInfo = System.TimeZoneInfo.FindSystemTimeZoneById("E. Europe Standard Time")
+        Dim eetTime As DateTime = TimeZoneInfo.ConvertTimeFromUtc(utcTime, eetZone)
+        rp.ReportParameters("EasternEuropeanTime").Value = eetTime
 
 
         ' Converting Time from UTC to Singapore Time

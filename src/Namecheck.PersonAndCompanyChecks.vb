@@ -75,15 +75,15 @@ Partial Public Class Namecheck
 
         result = getPersonInformation(result, Probability, Code)
 
-        Dim lstHIts As New List(Of String)
+        Dim listeLanguage As New List(Of String)
 
         ' The list holds one language code, which is passed to each article and news search.
-        lstHIts.Add("en-us") 'languageCode
-        result.NegativeArticles = collectArticles(result.Name, result.Forename, True, lstHIts, "")
+        listeLanguage.Add("en-us") 'languageCode
+        result.NegativeArticles = collectArticles(result.Name, result.Forename, True, listeLanguage, "")
         ' The job search adds a query suffix: JobCompany "Bank" and JobPosition "Director" give "
         ' AND (Bank AND Director)". Empty values still leave the operators in place.
-        result.JobArticles = collectArticles(result.Name, result.Forename, False, lstHIts, " AND (" & JobCompany & " AND " & JobPosition & ")")
-        result.NegativeNews = collectNews(result.Name, result.Forename, True, lstHIts)
+        result.JobArticles = collectArticles(result.Name, result.Forename, False, listeLanguage, " AND (" & JobCompany & " AND " & JobPosition & ")")
+        result.NegativeNews = collectNews(result.Name, result.Forename, True, listeLanguage)
 
         Dim positif As RiskElement
 
@@ -223,9 +223,9 @@ Partial Public Class Namecheck
             result.Type = "Other"
         End If
 
-        Dim intervention = Line3.Substring(0, 29)
+        Dim nameZone = Line3.Substring(0, 29)
         'check if name or forename has two parts
-        Dim names = intervention.Split(New String() {"<<"}, StringSplitOptions.None)
+        Dim names = nameZone.Split(New String() {"<<"}, StringSplitOptions.None)
         result.Name = names(0)
         Dim forename = names(1)
 
@@ -264,8 +264,8 @@ Partial Public Class Namecheck
         result.CheckDigitLine2Position7 = calculateCheckSum(Line2.Substring(0, 6))
         result.CheckDigitLine2Position15 = calculateCheckSum(Line2.Substring(8, 6))
 
-        Dim checkSumZero = calculateCheckSum(Line1.Substring(5, 25) + Line2.Substring(0, 7) + Line2.Substring(8, 7) + Line2.Substring(18, 11))
-        result.CheckDigitLine2Position30 = checkSumZero.ToString.Substring(checkSumZero.ToString.Length - 1, 1)
+        Dim compositeCheckSum = calculateCheckSum(Line1.Substring(5, 25) + Line2.Substring(0, 7) + Line2.Substring(8, 7) + Line2.Substring(18, 11))
+        result.CheckDigitLine2Position30 = compositeCheckSum.ToString.Substring(compositeCheckSum.ToString.Length - 1, 1)
 
         Dim isCorrect As Boolean = True
         Dim myElement As RiskElement
@@ -343,10 +343,10 @@ Partial Public Class Namecheck
             result.Type = "Other"
         End If
 
-        Dim intervention = Line1.Substring(5, 39)
+        Dim nameZone = Line1.Substring(5, 39)
 
         'check if name or forename has two parts
-        Dim names = intervention.Split(New String() {"<<"}, StringSplitOptions.None)
+        Dim names = nameZone.Split(New String() {"<<"}, StringSplitOptions.None)
         result.Name = names(0)
         Dim forename = names(1)
 
@@ -392,8 +392,8 @@ Partial Public Class Namecheck
         ' check digit, the birth date with its check digit, and then positions 22 to 43, which
         ' cover the expiry date, its check digit, the personal number and that number's check
         ' digit. Nationality and sex are left out.
-        Dim checkSumZero = calculateCheckSum(Line2.Substring(0, 10) + Line2.Substring(13, 7) + Line2.Substring(21, 22))
-        result.CheckDigitLine2Position44 = checkSumZero.ToString.Substring(checkSumZero.ToString.Length - 1, 1)
+        Dim compositeCheckSum = calculateCheckSum(Line2.Substring(0, 10) + Line2.Substring(13, 7) + Line2.Substring(21, 22))
+        result.CheckDigitLine2Position44 = compositeCheckSum.ToString.Substring(compositeCheckSum.ToString.Length - 1, 1)
 
         Dim isCorrect As Boolean = True
         Dim myElement As RiskElement
@@ -479,11 +479,11 @@ Partial Public Class Namecheck
         sWriter.Flush()
         sWriter.Close()
 
-        Dim response0 As WebResponse
-        response0 = request.GetResponse
-        response0 = request.GetResponse
+        Dim response As WebResponse
+        response = request.GetResponse
+        response = request.GetResponse
 
-        Dim sr As StreamReader = New StreamReader(response0.GetResponseStream)
+        Dim sr As StreamReader = New StreamReader(response.GetResponseStream)
         Dim stringJSON As String
         stringJSON = sr.ReadToEnd
         sr.Close()
@@ -516,10 +516,10 @@ Partial Public Class Namecheck
         sWriter.Flush()
         sWriter.Close()
 
-        Dim response0 As WebResponse
-        response0 = request.GetResponse
+        Dim response As WebResponse
+        response = request.GetResponse
 
-        Dim sr As StreamReader = New StreamReader(response0.GetResponseStream)
+        Dim sr As StreamReader = New StreamReader(response.GetResponseStream)
         Dim stringJSON As String
         stringJSON = sr.ReadToEnd
         sr.Close()
