@@ -405,9 +405,7 @@ Partial Public Class Namecheck
             Dim jsonResponse As String = response.Content.ReadAsStringAsync().Result
 
             Dim json As Object = JsonConvert.DeserializeObject(jsonResponse)
-            Dim jArr = json
-
-            Dim jobj1 As JObject = jArr(0)
+            Dim jobj1 As JObject = json(0)
 
             result.DetectedLanguage = jobj1("detectedLanguage").Item("language").ToString
             result.DetectionScore = CInt(CDbl(jobj1("detectedLanguage").Item("score")) * 100)

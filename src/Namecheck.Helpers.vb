@@ -292,9 +292,9 @@ Partial Public Class Namecheck
             If prenom <> String.Empty Then
                 ' The name is searched as an exact phrase. Jean Dupont on en-US with negativeOnly
                 ' gives "Jean Dupont" AND ("crime" OR "fraud" OR ...) before URL encoding.
-                s_query = (New String("""" & prenom & " " & nom & """")).TrimEnd
+                s_query = ("""" & prenom & " " & nom & """").TrimEnd
             Else
-                s_query = (New String("""" & nom & """")).TrimEnd
+                s_query = ("""" & nom & """").TrimEnd
             End If
 
             If negativeOnly Then
@@ -308,7 +308,7 @@ Partial Public Class Namecheck
             s_parameters = ("q=" & s_query & "&mkt=" & s_mkt & "&count=" & s_count + "&offset=" & s_offset)
             ' The configured address is concatenated directly, so it must already end with "?" or
             ' "&".
-            s_address = s_bing_news_address & s_parameters.ToString
+            s_address = s_bing_news_address & s_parameters
             'REM Launch the NEWS query
             'and check the results
             Try
@@ -414,9 +414,9 @@ Partial Public Class Namecheck
 
             'REM Choose positive or negative news: either user input only the name or he goes for negative only
             If prenom <> String.Empty Then
-                s_query = (New String("""" & prenom & " " & nom & """")).TrimEnd
+                s_query = ("""" & prenom & " " & nom & """").TrimEnd
             Else
-                s_query = (New String("""" & nom & """")).TrimEnd
+                s_query = ("""" & nom & """").TrimEnd
             End If
 
             If negativeOnly Then
@@ -433,7 +433,7 @@ Partial Public Class Namecheck
             s_query = System.Web.HttpUtility.UrlEncode(s_query) 'UrlEncode is used to replace characters that are not valid in a URL with the percent-encoding (%) character.
             Dim s_mkt As String = System.Web.HttpUtility.UrlEncode(market)
             s_parameters = ("q=" & s_query & "&mkt=" & s_mkt & "&count=" & s_count + "&offset=" & s_offset)
-            s_address = s_bing_web_address & s_parameters.ToString
+            s_address = s_bing_web_address & s_parameters
             'REM NOW LAUNCH THE WEB QUERY
             'and check the results
             Try

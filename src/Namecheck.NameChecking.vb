@@ -144,7 +144,6 @@ Partial Public Class Namecheck
             If checkSanctions <> "-" Then
                 For Each r As DataRow In sanctionsList.Rows
                     lHit = New Hit
-                    lHit = New Hit
                     lHit.ListNumber = r("UID")
                     lHit.Name = r("Nom").ToString
                     lHit.Forename = IIf(r("Prenom") Is DBNull.Value, "UNKNOWN", r("Prenom").ToString)
@@ -164,7 +163,6 @@ Partial Public Class Namecheck
 
             If checkPeps <> "-" Then
                 For Each r As DataRow In pepsList.Rows
-                    lHit = New Hit
                     lHit = New Hit
                     lHit.ListNumber = r("ID")
                     lHit.Name = r("Nom").ToString
@@ -186,7 +184,6 @@ Partial Public Class Namecheck
             If checkInterpol <> "-" Then
 
                 For Each r As DataRow In interpolList.Rows
-                    lHit = New Hit
                     lHit = New Hit
                     lHit.ListNumber = r("ID")
                     lHit.Name = r("Nom").ToString
@@ -367,7 +364,7 @@ Partial Public Class Namecheck
         End If
 
         Dim surname As String = Nom.ToUpper.Trim
-        Dim givenName As String = Prenom.ToUpper.ToUpper.Trim
+        Dim givenName As String = Prenom.ToUpper.Trim
 
         surname = simplifyCharacters(surname)
         If Not isFullName Then

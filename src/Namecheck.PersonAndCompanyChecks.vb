@@ -535,13 +535,9 @@ Partial Public Class Namecheck
         ' Gender is reduced to its first letter in upper case: "male" gives "M".
         result.Gender = obj(0).Item("faceAttributes").Item("gender").ToString.Substring(0, 1).ToUpper
 
-        Dim myR, myB As Double
-
         ' Quality is one minus the noise value, so a noise of 0.2 gives 0.8. PictureQuality stays
         ' on the 0 to 1 scale, not a percentage.
         Dim myBaseScore = 1 - CDbl(obj(0).Item("faceAttributes").Item("noise").Item("value"))
-        Dim myQuality As Double
-        myQuality = (myR + myBaseScore + myB) / 3 * 100
         result.PictureQuality = myBaseScore
 
 

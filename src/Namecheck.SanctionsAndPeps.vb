@@ -110,7 +110,7 @@ Partial Public Class Namecheck
                     ' Probabilite of 84.5 needs 85.
                     If newScore >= Probabilite Then
                         SyncLock lockSanctions
-                            dv("ScoreRelatif") = CInt(newScore)
+                            dv("ScoreRelatif") = newScore
                             dtinput.ImportRow(dv.Row)
                         End SyncLock
 
@@ -159,7 +159,7 @@ Partial Public Class Namecheck
                     societeTrouvee = GetNomSocieteComplet(dv("NomSimplifie").ToString.Trim.ToUpper, checkExcludedNames)
                     Dim newScore As Integer = CompareSocietes(societeRecherchee, societeTrouvee)
                     If newScore >= Probabilite Then
-                        dv("ScoreRelatif") = CInt(newScore)
+                        dv("ScoreRelatif") = newScore
                         dtinput.ImportRow(dv.Row)
                     End If
                 Next
@@ -223,7 +223,7 @@ Partial Public Class Namecheck
 
                     Dim newScore As Integer = CompareFullNames(nomRecherche, nomTrouve)
                     If newScore >= Probabilite Then
-                        dv("ScoreRelatif") = CInt(newScore)
+                        dv("ScoreRelatif") = newScore
                         dtinput.ImportRow(dv.Row)
                     End If
                 Next
