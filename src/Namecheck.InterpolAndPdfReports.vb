@@ -265,7 +265,7 @@ Partial Public Class Namecheck
         retour = CreatingNameCheckReport(nom, prenom, passport, isPerson, False, probabilite, dateFrom, language, otherSanctions, "*", "*", code)
 
         ' Usage is logged only after the report was built without throwing.
-        logUsage(code, "CreateNameCheckReportInPDF", calculateCostByDate(dateFrom, dteExtraction, 1, 4))
+        logUsage(code, "CreateNameCheckReportInPDF", calculateCostByDate(dateFrom, dteExtraction, CoutBase, CoutCheckName))
 
         Return retour
 
@@ -296,7 +296,7 @@ Partial Public Class Namecheck
         ' The Excel endpoint takes no passport, unlike the PDF one.
         retour = CreatingNameCheckExcelReport(nom, prenom, isPerson, False, probabilite, dateFrom, language, otherSanctions, "*", "*", code)
 
-        logUsage(code, "CreateNameCheckReportInExcel", calculateCostByDate(dateFrom, dteExtraction, 1, 4))
+        logUsage(code, "CreateNameCheckReportInExcel", calculateCostByDate(dateFrom, dteExtraction, CoutBase, CoutCheckName))
 
         Return retour
 

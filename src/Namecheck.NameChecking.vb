@@ -444,7 +444,7 @@ Partial Public Class Namecheck
             Else
                 lPerson = getPersonFromSanctionsList(Numero, Liste.ToUpper)
             End If
-            logUsage(Code, "GetNameFromList", calculateCostByDate(New Date(2000, 1, 1), dteExtraction, 1, 1))
+            logUsage(Code, "GetNameFromList", calculateCostByDate(New Date(2000, 1, 1), dteExtraction, CoutBase, CoutBase))
             Return lPerson
         Else
             mylog.Warn("Invalid code used {0}", Code)
